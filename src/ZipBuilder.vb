@@ -1,6 +1,6 @@
 Imports System.IO
 Imports ICSharpCode.SharpZipLib
-Imports ICSharpCode.SharpZipLib.Checksums
+Imports ICSharpCode.SharpZipLib.Checksum
 Imports ICSharpCode.SharpZipLib.Zip
 
 ''' <summary>
@@ -43,6 +43,7 @@ Public Class ZipBuilder
         m_ArchivePath = archivePath
         m_Password = password
         m_CompressionLevel = compressionLevel
+        m_Overwrite = overwrite
         If Not (m_Overwrite OrElse Not File.Exists(archivePath)) Then
             Throw New ApplicationException(String.Format("文件：{0}已经存在", archivePath))
         End If
@@ -141,7 +142,7 @@ Public Class ZipBuilder
                 End If
                 bytesRead = bytesRead + bytesSize
 
-                m_Crc32.Update(m_Buffer, 0, bytesSize)
+                m_Crc32.Update(New ArraySegment(Of Byte)(m_Buffer, 0, bytesSize))
                 ' Set after every chunk, so the entry's CRC ends up covering the whole file.
                 entry.Crc = m_Crc32.Value
 
@@ -278,6 +279,7 @@ Public Class ZipBuilder
             Throw exception
         Finally
             m_InputStream.Close()
+            m_InputStream = Nothing
         End Try
     End Sub
 
