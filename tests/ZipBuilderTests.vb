@@ -10,9 +10,10 @@ Public Class ZipBuilderTests
         Return root
     End Function
 
-    Private Shared Function MakeArchive(ByVal root As String, Optional ByVal password As String = Nothing) As String
+    Private Shared Function MakeArchive(ByVal root As String, Optional ByVal password As String = Nothing, Optional ByVal emptyEntries As Boolean = True) As String
         Dim archive As String = Path.Combine(root, "out.zip")
         Dim builder As New ZipBuilder(archive, password)
+        builder.AddEmptyDirectoryEntries = emptyEntries
         builder.AddDirectory(Path.Combine(root, "src"))
         builder.Close()
         Return archive
@@ -32,9 +33,7 @@ Public Class ZipBuilderTests
         builder.AddDirectory(Path.Combine(root, "src"))
         builder.Close()
         Assert.Equal(New String() {"src/a.txt", "src/empty/", "src/sub/b.txt"}, EntryNames(archive))
-        Assert.Equal(2, builder.FileCount)
-        Assert.Equal(3, builder.DirectoryCount)
-        Assert.Equal(8, builder.TotalSize)
+        Assert.Equal(New Integer() {2, 3, 8}, New Integer() {builder.FileCount, builder.DirectoryCount, builder.TotalSize})
     End Sub
 
     <Fact>
@@ -53,9 +52,7 @@ Public Class ZipBuilderTests
         lister.Load(MakeArchive(MakeFolder()), Nothing)
         Assert.Equal(New String() {"src/a.txt", "src/sub/b.txt"}, lister.Files.Cast(Of ZipEntry)().Select(Function(e) e.Name).OrderBy(Function(n) n).ToArray())
         Assert.Equal("src/empty/", CType(lister.Directories(0), ZipEntry).Name)
-        Assert.Equal(2, lister.FileCount)
-        Assert.Equal(1, lister.DirectoryCount)
-        Assert.Equal(8, lister.TotalSize)
+        Assert.Equal(New Integer() {2, 1, 8}, New Integer() {lister.FileCount, lister.DirectoryCount, lister.TotalSize})
     End Sub
 
     <Fact>
@@ -63,9 +60,7 @@ Public Class ZipBuilderTests
         Dim lister As New ZipBuilder()
         lister.Load(MakeArchive(MakeFolder()), Nothing)
         lister.Load()
-        Assert.Equal(4, lister.FileCount)
-        Assert.Equal(2, lister.DirectoryCount)
-        Assert.Equal(16, lister.TotalSize)
+        Assert.Equal(New Integer() {4, 2, 16}, New Integer() {lister.FileCount, lister.DirectoryCount, lister.TotalSize})
     End Sub
 
     <Fact>
@@ -107,13 +102,7 @@ Public Class ZipBuilderTests
 
     <Fact>
     Public Sub EmptyFolderEntriesCanBeLeftOut()
-        Dim root As String = MakeFolder()
-        Dim archive As String = Path.Combine(root, "out.zip")
-        Dim builder As New ZipBuilder(archive)
-        builder.AddEmptyDirectoryEntries = False
-        builder.AddDirectory(Path.Combine(root, "src"))
-        builder.Close()
-        Assert.Equal(New String() {"src/a.txt", "src/sub/b.txt"}, EntryNames(archive))
+        Assert.Equal(New String() {"src/a.txt", "src/sub/b.txt"}, EntryNames(MakeArchive(MakeFolder(), Nothing, False)))
     End Sub
 
     <Fact>
