@@ -19,9 +19,13 @@ Public Class ZipBuilderTests
         Return archive
     End Function
 
+    Private Shared Function Names(ByVal entries As IEnumerable) As String()
+        Return entries.Cast(Of ZipEntry)().Select(Function(e) e.Name).OrderBy(Function(n) n).ToArray()
+    End Function
+
     Private Shared Function EntryNames(ByVal archive As String) As String()
         Using zip As New ZipFile(archive)
-            Return zip.Cast(Of ZipEntry)().Select(Function(e) e.Name).OrderBy(Function(n) n).ToArray()
+            Return Names(zip)
         End Using
     End Function
 
@@ -50,7 +54,7 @@ Public Class ZipBuilderTests
     Public Sub ListsArchive()
         Dim lister As New ZipBuilder()
         lister.Load(MakeArchive(MakeFolder()), Nothing)
-        Assert.Equal(New String() {"src/a.txt", "src/sub/b.txt"}, lister.Files.Cast(Of ZipEntry)().Select(Function(e) e.Name).OrderBy(Function(n) n).ToArray())
+        Assert.Equal(New String() {"src/a.txt", "src/sub/b.txt"}, Names(lister.Files))
         Assert.Equal("src/empty/", CType(lister.Directories(0), ZipEntry).Name)
         Assert.Equal(New Integer() {2, 1, 8}, New Integer() {lister.FileCount, lister.DirectoryCount, lister.TotalSize})
     End Sub
