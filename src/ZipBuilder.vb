@@ -104,9 +104,9 @@ Public Class ZipBuilder
         If BasePath = "" Then
             m_BasePath = New DirectoryInfo(filePath).Parent.FullName
         End If
-        ' Skips missing files and the archive itself, compared case-insensitively, so the
-        ' archive is never packed into itself.
-        If Not File.Exists(filePath) OrElse filePath.ToLower = m_ArchivePath.ToLower Then Exit Sub
+        ' Skips missing files and the archive itself, compared case-insensitively by full path,
+        ' so the archive is never packed into itself.
+        If Not File.Exists(filePath) OrElse Path.GetFullPath(filePath).ToLower = Path.GetFullPath(m_ArchivePath).ToLower Then Exit Sub
 
         Dim archiveInputFile As FileStream = Nothing
 
@@ -116,7 +116,7 @@ Public Class ZipBuilder
             m_Buffer = New Byte(m_BufferSize) {}
         End If
 
-        ' Any failure here is swallowed, and the file is then left out of Files.
+        ' Any failure here is passed on to the caller, and the file is then left out of Files.
         Try
             archiveInputFile = File.OpenRead(filePath)
             ' CInt throws once the running total passes Integer.MaxValue, about 2 GB.
@@ -151,6 +151,7 @@ Public Class ZipBuilder
             ' A file is recorded only after all of its bytes have been written.
             m_Files.Add(filePath)
         Catch exception As Exception
+            Throw
         Finally
             If Not archiveInputFile Is Nothing Then
                 archiveInputFile.Close()
@@ -169,11 +170,13 @@ Public Class ZipBuilder
             m_InputStream.Close()
         End If
         ' Finish writes the ZIP central directory; without it the archive cannot be read.
-        m_OutputStream.Finish()
-        m_OutputStream.Close()
-        m_OutputStream = Nothing
-        m_ZipFileStream.Close()
-        m_ZipFileStream = Nothing
+        If Not m_OutputStream Is Nothing Then
+            m_OutputStream.Finish()
+            m_OutputStream.Close()
+            m_OutputStream = Nothing
+            m_ZipFileStream.Close()
+            m_ZipFileStream = Nothing
+        End If
     End Sub
 
     ''' <summary>
@@ -222,16 +225,19 @@ Public Class ZipBuilder
                         outputStream = File.Create(filePath)
 
                         ' While data is read from the archive.
-                        While True
-                            bufferSize = inputStream.Read(buffer, 0, buffer.Length)
-                            If bufferSize > 0 Then
-                                outputStream.Write(buffer, 0, bufferSize)
-                                totalBytes = totalBytes + bufferSize
-                            Else
-                                Exit While
-                            End If
-                        End While
-                        outputStream.Close()
+                        Try
+                            While True
+                                bufferSize = inputStream.Read(buffer, 0, buffer.Length)
+                                If bufferSize > 0 Then
+                                    outputStream.Write(buffer, 0, bufferSize)
+                                    totalBytes = totalBytes + bufferSize
+                                Else
+                                    Exit While
+                                End If
+                            End While
+                        Finally
+                            outputStream.Close()
+                        End Try
                     End If
                 End If
 
@@ -242,7 +248,9 @@ Public Class ZipBuilder
         Catch exception As Exception
             Throw exception
         Finally
-            inputStream.Close()
+            If Not inputStream Is Nothing Then
+                inputStream.Close()
+            End If
         End Try
     End Function
 
@@ -278,7 +286,9 @@ Public Class ZipBuilder
         Catch exception As Exception
             Throw exception
         Finally
-            m_InputStream.Close()
+            If Not m_InputStream Is Nothing Then
+                m_InputStream.Close()
+            End If
             m_InputStream = Nothing
         End Try
     End Sub
@@ -310,7 +320,7 @@ Public Class ZipBuilder
             ' name from different folders get the same entry name.
             Return Path.GetFileName(path2Make)
         End If
-        Return path2Make.Substring(m_BasePath.Length + 1)
+        Return path2Make.Substring(m_BasePath.TrimEnd(Path.DirectorySeparatorChar).Length + 1)
     End Function
 
 #Region "属性"

@@ -57,6 +57,7 @@ Public Class ZipBuilderTests
         Assert.Equal(New String() {"src/a.txt", "src/sub/b.txt"}, Names(lister.Files))
         Assert.Equal("src/empty/", CType(lister.Directories(0), ZipEntry).Name)
         Assert.Equal(New Integer() {2, 1, 8}, New Integer() {lister.FileCount, lister.DirectoryCount, lister.TotalSize})
+        lister.Close()
     End Sub
 
     <Fact>
@@ -102,6 +103,35 @@ Public Class ZipBuilderTests
         builder.Close()
         Assert.Equal(1, builder.FileCount)
         Assert.Equal(New String() {"a.txt"}, EntryNames(archive))
+    End Sub
+
+    <Fact>
+    Public Sub AddFileReportsUnreadableFile()
+        Dim root As String = MakeFolder()
+        Dim builder As New ZipBuilder(Path.Combine(root, "out.zip"))
+        Using File.Open(Path.Combine(root, "src", "a.txt"), FileMode.Open, FileAccess.Read, FileShare.None)
+            Assert.ThrowsAny(Of IOException)(Sub() builder.AddFile(Path.Combine(root, "src", "a.txt")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BasePathEndingInSeparatorKeepsWholeNames()
+        Dim root As String = MakeFolder()
+        Dim archive As String = Path.Combine(root, "out.zip")
+        Dim builder As New ZipBuilder(archive)
+        builder.BasePath = root & Path.DirectorySeparatorChar
+        builder.AddFile(Path.Combine(root, "src", "a.txt"))
+        builder.Close()
+        Assert.Equal(New String() {"src/a.txt"}, EntryNames(archive))
+    End Sub
+
+    <Fact>
+    Public Sub LockedArchiveErrorIsNotHidden()
+        Dim archive As String = MakeArchive(MakeFolder())
+        Using File.Open(archive, FileMode.Open, FileAccess.Read, FileShare.None)
+            Assert.ThrowsAny(Of IOException)(Function() ZipBuilder.DecompressZipFile(New FileInfo(archive), New DirectoryInfo(archive & ".x"), Nothing))
+            Assert.ThrowsAny(Of IOException)(Sub() Call New ZipBuilder().Load(archive, Nothing))
+        End Using
     End Sub
 
     <Fact>
