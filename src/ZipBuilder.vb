@@ -132,7 +132,6 @@ Public Class ZipBuilder
             m_OutputStream.PutNextEntry(entry)
 
             While True
-                Dim bytesRead As Integer = 0
                 Dim bytesSize As Integer
                 ' Reads at most Length - 1 bytes per pass, so 4096 bytes with the default
                 ' buffer.
@@ -140,7 +139,6 @@ Public Class ZipBuilder
                 If bytesSize = 0 Then
                     Exit While
                 End If
-                bytesRead = bytesRead + bytesSize
 
                 m_Crc32.Update(New ArraySegment(Of Byte)(m_Buffer, 0, bytesSize))
                 ' Set after every chunk, so the entry's CRC ends up covering the whole file.
@@ -203,7 +201,6 @@ Public Class ZipBuilder
             Dim fullDirectory As String
             Dim outputStream As FileStream
             While Not entry Is Nothing
-                Dim i As Integer = 0
                 ' Entries the stream cannot decompress are skipped.
                 If inputStream.CanDecompressEntry Then
                     filePath = Path.GetFullPath(Path.Combine(extractTo.FullName, entry.Name))
@@ -242,7 +239,6 @@ Public Class ZipBuilder
                 End If
 
                 entry = inputStream.GetNextEntry()
-                i += 1
             End While
             Return totalBytes
         Catch exception As Exception
