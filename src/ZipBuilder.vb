@@ -8,38 +8,26 @@ Imports ICSharpCode.SharpZipLib.Zip
 ''' Load.
 ''' </summary>
 Public Class ZipBuilder
-    Private m_AddEmptyDirectoryEntries As Boolean
+    Private m_AddEmptyDirectoryEntries As Boolean = True
     Private m_ArchivePath As String
-    Private m_BasePath As String
+    Private m_BasePath As String = ""
     Private m_Buffer As Byte()
-    Private m_BufferSize As Integer
+    Private m_BufferSize As Integer = 4096
     Private m_CompressionLevel As Integer
-    Private m_Crc32 As Crc32
+    Private m_Crc32 As New Crc32
     Private m_Directories As ArrayList
     Private m_Files As ArrayList
     Private m_InputStream As ZipInputStream
     Private m_OutputStream As ZipOutputStream
-    Private m_Overwrite As Boolean
-    Private m_Password As String
+    Private m_Overwrite As Boolean = True
+    Private m_Password As String = ""
     Private m_TotalSize As Integer
     Private m_ZipFileStream As FileStream
 
     Public Sub New()
-        m_BufferSize = 4096
-        m_BasePath = ""
-        m_Password = ""
-        m_Overwrite = True
-        m_AddEmptyDirectoryEntries = True
-        m_Crc32 = New Crc32
     End Sub
 
     Public Sub New(ByVal archivePath As String, Optional ByVal password As String = Nothing, Optional ByVal compressionLevel As Integer = 5, Optional ByVal overwrite As Boolean = False)
-        m_BufferSize = 4096
-        m_BasePath = ""
-        m_Password = ""
-        m_Overwrite = True
-        m_AddEmptyDirectoryEntries = True
-        m_Crc32 = New Crc32
         m_ArchivePath = archivePath
         m_Password = password
         m_CompressionLevel = compressionLevel
