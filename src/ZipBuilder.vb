@@ -32,7 +32,7 @@ Public Class ZipBuilder
         m_Password = password
         m_CompressionLevel = compressionLevel
         m_Overwrite = overwrite
-        If Not (m_Overwrite OrElse Not File.Exists(archivePath)) Then
+        If Not m_Overwrite AndAlso File.Exists(archivePath) Then
             Throw New ApplicationException(String.Format("文件：{0}已经存在", archivePath))
         End If
         m_Directories = New ArrayList
