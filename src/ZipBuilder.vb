@@ -136,8 +136,6 @@ Public Class ZipBuilder
             End While
             ' A file is recorded only after all of its bytes have been written.
             m_Files.Add(filePath)
-        Catch exception As Exception
-            Throw
         Finally
             If Not archiveInputFile Is Nothing Then
                 archiveInputFile.Close()
